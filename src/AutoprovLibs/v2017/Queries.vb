@@ -253,7 +253,7 @@ Namespace AutoprovLibs.v2017
 
                         cmdResult = SQL2.ExecuteCommand(sqlText)
                     Catch ex1 As Exception
-                        Log.WriteLog("Queries2.XWCG.addPollRequest()", ex1.Message)
+                        HelpersAutoprov.Log.WriteLog("Queries2.XWCG.addPollRequest()", ex1.Message)
                     End Try
                 End Try
             Finally
@@ -262,12 +262,12 @@ Namespace AutoprovLibs.v2017
                 Try
                     AddPollIncoming(SchemeGUID, LICID)
                 Catch ex As Exception
-                    Log.WriteLog("Queries2.XWCG.AddPollIncoming()", ex.Message)
+                    HelpersAutoprov.Log.WriteLog("Queries2.XWCG.AddPollIncoming()", ex.Message)
                 End Try
             End Try
 
             If Not cmdResult Then
-                Log.WriteLog("Queries2.XWCG.addPollRequest()", "RETURN FALSE")
+                HelpersAutoprov.Log.WriteLog("Queries2.XWCG.addPollRequest()", "RETURN FALSE")
             End If
 
             Return cmdResult
@@ -579,7 +579,7 @@ Namespace AutoprovLibs.v2017
                     Dim aprKeysLicense As New AutoprovLibs.v1.KeysLicense(trialDays, "3800400887653800", dbTables.LicenseCodes, dbTables.LicenseCodesPhoneIDs, dbTables.LicenseCodesParams)
                     ' Ten digits of two-digit year, month, day, hour and minute, then four random
                     ' characters.
-                    Dim customerNumber As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now, Common.GetRandomString(4, CType(6, Enums.RamdomType)))
+                    Dim customerNumber As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now, Common.GetRandomString(4, CType(6, HelpersObnorelPublic.Enums.RamdomType)))
                     Dim newLicenseKey As String = aprKeysLicense.GenerateLicenseKey(True, Now, True)
                     Dim validUntilDate As Date = Now.AddDays(trialDays)
 

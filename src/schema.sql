@@ -1,0 +1,99 @@
+-- The tables the helper code reads and writes (MariaDB).
+CREATE TABLE ninja_schemes (
+  GUID VARCHAR(64) PRIMARY KEY,
+  PollTimer INT NOT NULL DEFAULT 0,
+  TrialDays INT NOT NULL DEFAULT 0
+);
+CREATE TABLE ninja_groups (
+  GUID VARCHAR(64) PRIMARY KEY,
+  SchemeGUID VARCHAR(64) DEFAULT '',
+  Active TINYINT(1) NOT NULL DEFAULT 1,
+  Deleted TINYINT(1) NOT NULL DEFAULT 0
+);
+CREATE TABLE ninja_accounts (
+  GUID VARCHAR(64) PRIMARY KEY,
+  SchemeGUID VARCHAR(64) DEFAULT '',
+  GroupGUID VARCHAR(64) DEFAULT '',
+  IntUsername VARCHAR(255) DEFAULT '',
+  IntPassword VARCHAR(255) DEFAULT '',
+  PcInfo VARCHAR(255) DEFAULT '',
+  Active TINYINT(1) NOT NULL DEFAULT 1,
+  Deleted TINYINT(1) NOT NULL DEFAULT 0
+);
+CREATE TABLE ninja_account_credentials (
+  GUID VARCHAR(64) PRIMARY KEY,
+  AccountGUID VARCHAR(64) NOT NULL,
+  CredentialsIndex INT NOT NULL DEFAULT 0,
+  DisplayName VARCHAR(255) DEFAULT '',
+  Username VARCHAR(255) DEFAULT '',
+  AuthUsername VARCHAR(255) DEFAULT '',
+  Password VARCHAR(255) DEFAULT ''
+);
+CREATE TABLE ninja_logs (
+  GUID VARCHAR(64) PRIMARY KEY,
+  schemeGUID VARCHAR(64), accountGUID VARCHAR(64), reqLCID VARCHAR(64), reqLIC VARCHAR(255),
+  LicenseKey VARCHAR(64), VersionID VARCHAR(64), WindowsUser VARCHAR(255), LocalIP VARCHAR(64),
+  reqDisplayName VARCHAR(255), reqUsername VARCHAR(255), reqAuthUsername VARCHAR(255), reqPassword VARCHAR(255),
+  reqIntUsername VARCHAR(255), reqIntPassword VARCHAR(255),
+  errorIndex INT NOT NULL DEFAULT 0,
+  responseParams TEXT,
+  CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP
+);
+CREATE TABLE ninja_poll_requests (
+  LICID VARCHAR(255) PRIMARY KEY,
+  LCID INT NOT NULL DEFAULT 0,
+  SchemeGUID VARCHAR(64) DEFAULT '',
+  AccountGUID VARCHAR(64) DEFAULT '',
+  PollDate DATETIME NOT NULL
+);
+CREATE TABLE ninja_poll_incoming (
+  GUID VARCHAR(64) PRIMARY KEY,
+  SchemeGUID VARCHAR(64) DEFAULT '',
+  LICID VARCHAR(255) DEFAULT '',
+  CreatedDate DATETIME NOT NULL
+);
+CREATE TABLE ak_credentials (
+  strTicket VARCHAR(255) PRIMARY KEY,
+  strSIPUser VARCHAR(255) DEFAULT '',
+  strSIPPassword VARCHAR(255) DEFAULT '',
+  strSIPDisplayName VARCHAR(255) DEFAULT ''
+);
+CREATE TABLE ninja_keys_license_codes (
+  GUID VARCHAR(64) PRIMARY KEY,
+  CustomerGUID VARCHAR(64) DEFAULT '', SchemeGUID VARCHAR(64) DEFAULT '',
+  ShopArticleGUID VARCHAR(64) DEFAULT '', ShopCustomerGUID VARCHAR(64) DEFAULT '', ShopInvoiceGUID VARCHAR(64) DEFAULT '',
+  InvoiceNumber VARCHAR(64) DEFAULT '', CustomerNumber VARCHAR(64) DEFAULT '', CustomerNumber2 VARCHAR(64) DEFAULT '',
+  Firstname VARCHAR(255) DEFAULT '', Lastname VARCHAR(255) DEFAULT '', Company VARCHAR(255) DEFAULT '',
+  BrandID INT NOT NULL DEFAULT 0,
+  LicenseKey VARCHAR(64) NOT NULL,
+  Deleted TINYINT(1) NOT NULL DEFAULT 0,
+  IsActive TINYINT(1) NOT NULL DEFAULT 1,
+  IsTestKey TINYINT(1) NOT NULL DEFAULT 0,
+  Billing INT NOT NULL DEFAULT 0,
+  LicenseCounter INT NOT NULL DEFAULT 1,
+  Factor DOUBLE NOT NULL DEFAULT 1,
+  LicenseDate DATETIME, RequestedOn DATETIME, ValidUntil DATETIME,
+  CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+  ChangedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,
+  KEY (LicenseKey)
+);
+CREATE TABLE ninja_keys_license_codes_phoneids (
+  GUID VARCHAR(64) PRIMARY KEY,
+  LicenseKey VARCHAR(64) NOT NULL,
+  PhoneStatus INT NOT NULL DEFAULT 0,
+  PhoneId VARCHAR(255) DEFAULT '',
+  MD5 VARCHAR(32) DEFAULT '',
+  CreatedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+  ChangedDate DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,
+  LastVersionUpdate DATETIME,
+  LocalIP VARCHAR(64) DEFAULT '', SoftwareVersion VARCHAR(64) DEFAULT '', WinUser VARCHAR(255) DEFAULT '',
+  KEY (LicenseKey)
+);
+CREATE TABLE ninja_keys_license_codes_params (
+  GUID VARCHAR(64) PRIMARY KEY,
+  LicenseCodeGUID VARCHAR(64) NOT NULL,
+  Params TEXT,
+  KEY (LicenseCodeGUID)
+);
+CREATE TABLE ninja_keys_license_INTERNAL_removed_keys LIKE ninja_keys_license_codes;
+CREATE TABLE ninja_keys_license_INTERNAL_removed_phoneids LIKE ninja_keys_license_codes_phoneids;
