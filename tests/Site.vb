@@ -14,6 +14,12 @@ Public Class Site
     Public Shared ReadOnly Primary As String = "Server=127.0.0.1;Database=autoprov_test;User ID=autoprov;Password=autoprov;SslMode=None;ConvertZeroDateTime=True"
     Public Shared ReadOnly Fallback As String = Primary.Replace("autoprov_test", "autoprov_test_fallback")
 
+    Shared Sub New()
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        HelpersObnorelPublic.SQL2.ConnectionString = Primary
+    End Sub
+
     ''' <summary>A web request of the site, with its answer kept in memory.</summary>
     Public Class Request
         Inherits SimpleWorkerRequest
@@ -23,8 +29,6 @@ Public Class Site
 
         ''' <summary>SQL2 reads its setting before the first request: the tests' own database.</summary>
         Shared Sub New()
-            AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
-            AppDomain.CurrentDomain.SetData(".appVPath", "/")
             HelpersObnorelPublic.SQL2.ConnectionString = Primary
         End Sub
 
