@@ -26,6 +26,7 @@ Public Class Site
         Private ReadOnly body As Byte()
         Public ReadOnly Output As New MemoryStream()
         Public ReadOnly Headers As New Dictionary(Of String, String)
+        Public Status As Integer = 200
 
         ''' <summary>SQL2 reads its setting before the first request: the tests' own database.</summary>
         Shared Sub New()
@@ -52,6 +53,9 @@ Public Class Site
         Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
             Return True
         End Function
+        Public Overrides Sub SendStatus(ByVal statusCode As Integer, ByVal statusDescription As String)
+            Status = statusCode
+        End Sub
         Public Overrides Sub SendKnownResponseHeader(ByVal index As Integer, ByVal value As String)
             Headers(GetKnownResponseHeaderName(index)) = value
         End Sub
@@ -91,11 +95,10 @@ Public Class Site
     End Function
 
     ''' <summary>
-    ''' Serves services.aspx on a loopback port from the given database until disposed; BaseURL
-    ''' ends with a slash, as dbSync joins it.
+    ''' Serves services.aspx on a loopback port from the given database for the rest of the run;
+    ''' BaseURL ends with a slash, as dbSync joins it.
     ''' </summary>
     Public Class Listener
-        Implements IDisposable
         Private ReadOnly http As New HttpListener()
         Public ReadOnly BaseURL As String
 
@@ -110,6 +113,7 @@ Public Class Site
                                                  Dim ctx As HttpListenerContext = http.GetContext()
                                                  Dim body As Byte() = HelpersObnorelPublic.InOut.StreamToByteArray(ctx.Request.InputStream, CInt(ctx.Request.ContentLength64))
                                                  Dim answer As Request = Services(ctx.Request.Url.Query.TrimStart("?"c), body, database)
+                                                 ctx.Response.StatusCode = answer.Status
                                                  ctx.Response.ContentLength64 = answer.Output.Length
                                                  ctx.Response.OutputStream.Write(answer.Output.ToArray(), 0, CInt(answer.Output.Length))
                                                  ctx.Response.Close()
@@ -119,10 +123,6 @@ Public Class Site
                                      End Sub)
             worker.IsBackground = True
             worker.Start()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            http.Close()
         End Sub
     End Class
 

@@ -3,7 +3,6 @@ Imports AutoprovLibs.v2
 Imports HelpersAutoprov
 
 Public Class SyncTests
-    Implements IDisposable
     Private Shared Function License(ByVal type As XLicense.Enums.ServerType, ByVal guid As String, ByVal other As String, ByVal url As String) As XLicense.Lic
         Dim lic As New XLicense.Lic With {.serverType = type, .serverGUID = guid, .saltKey = "salt", .autoprovURL = "http://127.0.0.1/"}
         If type = XLicense.Enums.ServerType.Primary Then
@@ -18,16 +17,13 @@ Public Class SyncTests
 
     Private ReadOnly Primary As XLicense.Lic
     Private ReadOnly Fallback As XLicense.Lic = License(XLicense.Enums.ServerType.Fallback, "F", "P", "")
-    Private ReadOnly FallbackSite As New Site.Listener(Site.Fallback)
+    ' One listener serves all tests: closing one under Mono can crash the test host.
+    Private Shared ReadOnly FallbackSite As New Site.Listener(Site.Fallback)
 
     Public Sub New()
         Site.Reset()
         Primary = License(XLicense.Enums.ServerType.Primary, "P", "F", FallbackSite.BaseURL)
         Site.SetLicense(Fallback)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        FallbackSite.Dispose()
     End Sub
 
     Private Shared Sub Licence(ByVal guid As String, ByVal licenseKey As String, ByVal changed As Date)
@@ -85,6 +81,19 @@ Public Class SyncTests
                                           Assert.Equal(1, Site.Count("ninja_keys_license_INTERNAL_removed_phoneids", "GUID='PHK'"))
                                       End Sub)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ReportsAnErrorStatusOfTheTargetInTheResult()
+        ' The target's page answers 404 to this URL.
+        Dim notFound As String = FallbackSite.BaseURL & "none?"
+        Dim expected = {Structures.Sync.ErrorType.Exception, Structures.Sync.ErrorType.No_data_received}
+        Dim primary404 = License(XLicense.Enums.ServerType.Primary, "P", "F", notFound)
+        Dim result = dbSync.PhoneLicensing.SyncLicenses(primary404, Config(New Date(1899, 12, 31)), 5, Enums.Sync.RequestType.SendLicensesSyncRequest, "").Single()
+        Assert.Equal(expected, result.Errors.Select(Function(e) e.Type).ToArray())
+        Assert.Equal(1899, AutoprovLibs.v2.Config.GetConfig(False, 0).ServerSyncs.Single().TimeStamp.Year)
+        Dim removal = dbSync.PhoneLicensing.SendLicenseRemovalToFallback(5, "P", "F", "K", "KEY-K", "salt", notFound)
+        Assert.Equal(expected, removal.Errors.Select(Function(e) e.Type).ToArray())
     End Sub
 
     Private Shared Function Errors(ByVal query As String, ByVal request As Structures.Sync.SyncRequest, Optional ByVal saltKey As String = "salt") As Structures.Sync.ErrorType()

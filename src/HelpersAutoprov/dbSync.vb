@@ -141,9 +141,6 @@ Namespace HelpersAutoprov
                     ' application and leaves only TLS 1.1 and 1.2 enabled.
                     System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
 
-                    Dim cli As New System.Net.WebClient
-                    Dim returnBytes As Byte() = cli.UploadData(serviceURL, "POST", serializedSyncData)
-
                     Dim req As Net.WebRequest = Net.WebRequest.Create(serviceURL)
                     req.Method = "POST"
                     req.ContentType = "application/octet-stream"
@@ -356,9 +353,6 @@ Namespace HelpersAutoprov
                     Dim serviceURL As String = String.Format("{0}services.aspx?license_removal", targetServerBaseURL)
 
                     System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-
-                    Dim cli As New System.Net.WebClient
-                    Dim returnBytes As Byte() = cli.UploadData(serviceURL, "POST", serializedSyncData)
 
                     Dim req As Net.WebRequest = Net.WebRequest.Create(serviceURL)
                     req.Method = "POST"
