@@ -69,6 +69,22 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub AFallbackAsksEachEnabledPrimaryAndAPrimaryWithoutFallbackNobody()
+        ' Here the listener's database and licence are those of primary P.
+        Site.SetLicense(License(XLicense.Enums.ServerType.Primary, "P", "F", ""))
+        Site.OnDatabase(Site.Fallback, Sub() Licence("NEW", "KEY-NEW", Now))
+        Dim requester = License(XLicense.Enums.ServerType.Fallback, "F", "P", FallbackSite.BaseURL)
+        requester.PrimaryServers.Add(New XLicense.LicPrimaryServer With {.ServerGUID = "Q", .AutoprovURL = "http://127.0.0.1:1/", .Enabled = False})
+        Dim result = dbSync.PhoneLicensing.SyncLicenses(requester, Config(New Date(1899, 12, 31)), 30, Enums.Sync.RequestType.SendLicensesSyncRequest, "").Single()
+        Assert.Equal("P", result.TargetServer.GUID)
+        Assert.Empty(result.Errors)
+        Assert.Equal(1, Site.Count("ninja_keys_license_codes", "GUID='NEW'"))
+
+        Primary.enableFallback = False
+        Assert.Empty(dbSync.PhoneLicensing.SyncLicenses(Primary, Config(Now), 30, Enums.Sync.RequestType.SendLicensesSyncRequest, ""))
+    End Sub
+
+    <Fact>
     Public Sub RemovesALicenceHereAndOnTheFallback()
         For Each database In {Site.Primary, Site.Fallback}
             Site.OnDatabase(database, Sub() Licence("K", "KEY-K", Now))
