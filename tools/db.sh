@@ -7,9 +7,9 @@ fresh=0; [ "$1" = --fresh ] && { fresh=1; shift; }
 if ! command -v mysqld >/dev/null; then
   apt-get update && apt-get install -y --no-install-recommends mariadb-server
 fi
-if ! mysqladmin ping --silent 2>/dev/null; then
+if ! mysqladmin ping --silent >/dev/null 2>&1; then
   service mariadb start >/dev/null 2>&1 || (mysqld_safe >/dev/null 2>&1 &)
-  for i in $(seq 60); do mysqladmin ping --silent 2>/dev/null && break; sleep 1; done
+  for i in $(seq 60); do mysqladmin ping --silent >/dev/null 2>&1 && break; sleep 1; done
 fi
 for host in localhost 127.0.0.1; do
   mysql -e "CREATE USER IF NOT EXISTS 'autoprov'@'$host' IDENTIFIED BY 'autoprov'; GRANT ALL ON \`autoprov%\`.* TO 'autoprov'@'$host';"
