@@ -14,6 +14,7 @@ Public Class Site
     Public Shared ReadOnly Primary As String = "Server=127.0.0.1;Database=autoprov_test;User ID=autoprov;Password=autoprov;SslMode=None;ConvertZeroDateTime=True"
     Public Shared ReadOnly Fallback As String = Primary.Replace("autoprov_test", "autoprov_test_fallback")
 
+    ''' <summary>The application's folder, and SQL2 pointed at the tests' own database before any request exists.</summary>
     Shared Sub New()
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
@@ -28,9 +29,9 @@ Public Class Site
         Public ReadOnly Headers As New Dictionary(Of String, String)
         Public Status As Integer = 200
 
-        ''' <summary>SQL2 reads its setting before the first request: the tests' own database.</summary>
+        ''' <summary>Touching Site runs its setup before the first request.</summary>
         Shared Sub New()
-            HelpersObnorelPublic.SQL2.ConnectionString = Primary
+            Dim database As String = Primary
         End Sub
 
         Public Sub New(ByVal page As String, ByVal query As String, Optional ByVal body As Byte() = Nothing)

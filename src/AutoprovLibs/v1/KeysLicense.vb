@@ -98,7 +98,7 @@ Public Class KeysLicense
             Dim row As DataRow = SQL2.SELECT_ROW_FROM_TABLE(LicenseCodesParams, licenseCodeGUID, "LicenseCodeGUID", "")
             If row IsNot Nothing Then
                 For Each line As String In Split(Common.NotNullValue(row("Params"), GetType(String)), Environment.NewLine)
-                    If line.IndexOf("=") > 0 Then params.Add(New AutoprovLibs.v2.Structures.LicenseCodeParam With {.Name = line.Substring(0, line.IndexOf("=")), .Value = line.Substring(line.IndexOf("=") + 1)})
+                    If line > "" AndAlso line.IndexOf("=") > -1 Then params.Add(New AutoprovLibs.v2.Structures.LicenseCodeParam With {.Name = line.Substring(0, line.IndexOf("=")), .Value = line.Substring(line.IndexOf("=") + 1)})
                 Next
             End If
             Return params
