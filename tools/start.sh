@@ -20,7 +20,7 @@ mkdir -p "$RUN/tmp"
 listening() { grep -q "0100007F:$(printf %04X "$FCGI_PORT") 00000000:0000 0A" /proc/net/tcp; }
 listening && { echo "127.0.0.1:$FCGI_PORT is already in use: set FCGI_PORT" >&2; exit 1; }
 # ASP.NET writes its temporary files under TMPDIR, mono its settings under HOME.
-MONO_IOMAP=all HOME="$RUN" TMPDIR="$RUN/tmp" setsid fastcgi-mono-server4 --applications=/:"$SRC" \
+HOME="$RUN" TMPDIR="$RUN/tmp" setsid fastcgi-mono-server4 --applications=/:"$SRC" \
   --socket=tcp:127.0.0.1:$FCGI_PORT --logfile="$RUN/mono.log" --loglevels=Standard \
   </dev/null >"$RUN/mono.out" 2>&1 & echo $! > "$RUN/mono.pid"
 cat > "$RUN/nginx.conf" <<EOF
