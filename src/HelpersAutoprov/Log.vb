@@ -359,7 +359,7 @@ Public Class Log
             Dim fi As New FileInfo(logFilePath)
 
             If fi.Exists AndAlso fi.Length > maxLength Then
-                fi.MoveTo(String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fi.Name))
+                fi.MoveTo(Path.Combine(fi.DirectoryName, String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fi.Name)))
                 fi.Delete()
             End If
         Catch ex As Exception
