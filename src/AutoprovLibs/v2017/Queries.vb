@@ -528,10 +528,11 @@ Namespace AutoprovLibs.v2017
             Try
                 Dim DR_credentials As DataRow = SQL2.SELECT_ROW_FROM_TABLE(tblCredentials, strTicket, "strTicket", "")
                 If Not (DR_credentials Is Nothing) Then
+                    Dim sipUser As String = DR_credentials("strSIPUser"), sipPassword As String = DR_credentials("strSIPPassword"), sipDisplayName As String = DR_credentials("strSIPDisplayName")
+                    strSIPUser = sipUser
+                    strSIPPassword = sipPassword
+                    strSIPDisplayName = sipDisplayName
                     cmdResult = True
-                    strSIPUser = DR_credentials("strSIPUser")
-                    strSIPPassword = DR_credentials("strSIPPassword")
-                    strSIPDisplayName = DR_credentials("strSIPDisplayName")
                 End If
             Catch ex As Exception
 
