@@ -32,13 +32,13 @@ Public Class TraceLog
                 If log1 IsNot Nothing Then
 
                     Dim callstack As New StringBuilder()
-                    callstack.Append(Current.Request.Url.ToString())
+                    callstack.AppendLine(Current.Request.Url.ToString())
                     callstack.Append("License key:" & vbTab & licenseKey)
                     If Not String.IsNullOrEmpty(phoneId) Then
-                        callstack.Append("Phone id:" & vbTab & phoneId)
+                        callstack.AppendLine().Append("Phone id:" & vbTab & phoneId)
                     End If
                     If Not String.IsNullOrEmpty(comment) Then
-                        callstack.Append("Comment:" & vbTab & comment)
+                        callstack.AppendLine().Append("Comment:" & vbTab & comment)
                     End If
                     Dim stack As New System.Diagnostics.StackTrace()
                     Dim level As Integer = 0
