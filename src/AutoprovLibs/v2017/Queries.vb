@@ -528,7 +528,9 @@ Namespace AutoprovLibs.v2017
             Try
                 Dim DR_credentials As DataRow = SQL2.SELECT_ROW_FROM_TABLE(tblCredentials, strTicket, "strTicket", "")
                 If Not (DR_credentials Is Nothing) Then
-                    Dim sipUser As String = DR_credentials("strSIPUser"), sipPassword As String = DR_credentials("strSIPPassword"), sipDisplayName As String = DR_credentials("strSIPDisplayName")
+                    Dim sipUser As String = DR_credentials("strSIPUser")
+                    Dim sipPassword As String = DR_credentials("strSIPPassword")
+                    Dim sipDisplayName As String = DR_credentials("strSIPDisplayName")
                     strSIPUser = sipUser
                     strSIPPassword = sipPassword
                     strSIPDisplayName = sipDisplayName
