@@ -553,7 +553,7 @@ Namespace AutoprovLibs.v2017
                     Dim sqlText As New StringBuilder
                     sqlText.AppendFormat("UPDATE {0}", dbTables.LicenseCodesPhoneIDs)
                     ' The MD5 column is rewritten from the new PhoneId so both stay in step.
-                    sqlText.AppendFormat(" SET PhoneId='{0}', MD5='{1}'", SqlValue(newMachineID), Crypt.MD5.MD5Hash(newMachineID, CType(0, Crypt.MD5.MD5Format)))
+                    sqlText.AppendFormat(" SET PhoneId='{0}', MD5='{1}'", SqlValue(newMachineID), Crypt.MD5.MD5Hash(newMachineID, Crypt.MD5.MD5Format.Hex))
                     sqlText.AppendFormat(" WHERE PhoneId='{0}'", SqlValue(prevMachineID))
 
                     Return SQL2.ExecuteCommand(sqlText)
@@ -731,7 +731,7 @@ Namespace AutoprovLibs.v2017
                     tmpLicense.LicenseCodePhoneIds = HelpersObnorelPublic.Data.DataTableToList(Of Structures.LicenseCodePhoneId)(license_codes_phoneids)
 
                     'GET LICENSE CODE PARAMS
-                    tmpWhere = String.Format("LicenseCodeGUID='{0}'", SqlValue(Convert.ToString(tmpLicense.GUID)))
+                    tmpWhere = String.Format("LicenseCodeGUID='{0}'", SqlValue(tmpLicense.GUID))
                     tmpDR = SQL2.SELECT_ROW_FROM_TABLE(dbTables.LicenseCodesParams, tmpWhere, True)
                     Dim tmpLicenseParams As Structures.LicenseCodeParams = HelpersObnorelPublic.Data.DataRowToGeneric(Of Structures.LicenseCodeParams)(tmpDR)
                     ' Params are stored as NAME=VALUE lines, and each line splits at its first
