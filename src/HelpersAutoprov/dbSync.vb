@@ -49,7 +49,6 @@ Namespace HelpersAutoprov
                     di.Create()
                 End If
 
-                Dim ex As Exception = Nothing
                 InOut.WriteTextData(fullLogFilePath, sb.ToString, Nothing)
             End Sub
         End Class
@@ -365,7 +364,6 @@ Namespace HelpersAutoprov
                     dataStream.Flush()
                     dataStream.Close()
 
-                    Dim nowTimeStamp As Date = Now
                     Dim serializedSyncReturnValue As Byte() = Nothing
                     Dim res As Net.WebResponse = Nothing
                     Try

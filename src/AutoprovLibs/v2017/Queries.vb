@@ -99,7 +99,6 @@ Namespace AutoprovLibs.v2017
                 ' also the row's key value.
                 cmdResult = SQL2.SaveRow(tblLogs, myList, "GUID", logGUID, True)
             Catch ex As Exception
-                Dim err As String = ex.Message
             End Try
 
             Return cmdResult
