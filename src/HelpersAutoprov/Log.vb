@@ -36,13 +36,13 @@ Public Class Log
             ' 2097152 bytes is 2 MiB. The size check runs before every write to this file.
             DeleteFileIfTooBig(logFilePath, 2097152)
 
-            Dim lenght As Integer = 0
+            Dim length As Integer = 0
 
             If respBytes IsNot Nothing Then
-                lenght = respBytes.Length
+                length = respBytes.Length
             End If
 
-            HelpersObnorelPublic.Log.WriteLine(logFilePath, String.Format("{0}()", functionName), String.Format("Response length: {0} bytes", lenght))
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, String.Format("{0}()", functionName), String.Format("Response length: {0} bytes", length))
         Catch
         End Try
 
@@ -56,7 +56,7 @@ Public Class Log
 
             Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(logFilePath, 2097152)
-            Dim lenght As Integer = 0
+            Dim length As Integer = 0
             ' The URI goes on its own line, followed by the response with its line breaks removed.
             ' For example, "u" with response "a" CRLF "b" gives "u" CRLF "ab" CRLF.
             Dim poll As String = String.Format("{1}{0}{2}{0}", Environment.NewLine, URI, Replace(respPoll, Environment.NewLine, ""))
@@ -154,10 +154,10 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwareSign\sw_sign_{0:yyyy-MM-dd}.log", Today)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwareSign\sw_sign_{0:yyyy-MM-dd}.log", Today)
             ' The daily folder is created on first use.
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Software sign", message)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Software sign", message)
         Catch ex As Exception
         End Try
 
@@ -184,9 +184,9 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwarePatchVersion\sw_path_ver_{0:yyyy-MM-dd}.log", Today)
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Software patch version", message)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwarePatchVersion\sw_path_ver_{0:yyyy-MM-dd}.log", Today)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Software patch version", message)
 
         Catch ex As Exception
         End Try
@@ -197,14 +197,14 @@ Public Class Log
                                 Optional ByVal sessionID As String = "")
 
         Try
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}.log", Today)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}.log", Today)
             ' A non-empty sessionID gets its own file per day. Nothing compares equal to "" in
             ' Visual Basic, so it falls back to the shared daily file.
             If sessionID > "" Then
-                directory = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}_{1}.log", Today, sessionID)
+                logFilePath = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}_{1}.log", Today, sessionID)
             End If
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Licensing", message)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Licensing", message)
         Catch ex As Exception
         End Try
 
@@ -214,9 +214,9 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_{0:yyyy-MM-dd}.log", Today)
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Licensing", message)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_{0:yyyy-MM-dd}.log", Today)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Licensing", message)
 
         Catch ex As Exception
         End Try
@@ -227,9 +227,9 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_poll_{0:yyyy-MM-dd}.log", Today)
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Poll", message)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_poll_{0:yyyy-MM-dd}.log", Today)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Poll", message)
 
         Catch ex As Exception
         End Try
@@ -240,9 +240,9 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_yoda_{0:yyyy-MM-dd}.log", Today)
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "Yoda", message)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_yoda_{0:yyyy-MM-dd}.log", Today)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Yoda", message)
 
         Catch ex As Exception
         End Try
@@ -253,9 +253,9 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_sdk_{0:yyyy-MM-dd}.log", Today)
-            Log.CreateParentDirectory(directory)
-            HelpersObnorelPublic.Log.WriteLine(directory, "SDK", message)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_sdk_{0:yyyy-MM-dd}.log", Today)
+            Log.CreateParentDirectory(logFilePath)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "SDK", message)
 
         Catch ex As Exception
         End Try
@@ -270,14 +270,14 @@ Public Class Log
         Try
 
             ' Only the date part of Now is formatted, so this names the same file as Today would.
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\validation_{0:yyyy-MM-dd}.log", DateTime.Now)
-            Log.CreateParentDirectory(directory)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\validation_{0:yyyy-MM-dd}.log", DateTime.Now)
+            Log.CreateParentDirectory(logFilePath)
             Dim sb As New System.Text.StringBuilder()
             sb.AppendFormat("{0}ComputerID: {1}", Environment.NewLine, ComputerID)
             sb.AppendFormat("{0}SchemeGUID: {1}", Environment.NewLine, SchemeGUID)
             sb.AppendFormat("{0}LicenseKey: {1}", Environment.NewLine, LicenseKey)
             sb.AppendFormat("{0}UnregReason: {1}", Environment.NewLine, System.Enum.GetName(GetType(Enums.RegUnregReason), RegUnregReason))
-            HelpersObnorelPublic.Log.WriteLine(directory, "Validation", sb.ToString)
+            HelpersObnorelPublic.Log.WriteLine(logFilePath, "Validation", sb.ToString)
 
         Catch ex As Exception
         End Try
@@ -292,8 +292,8 @@ Public Class Log
 
         Try
 
-            Dim directory As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\yoda_{0:yyyy-MM-dd}.log", DateTime.Now)
-            Log.CreateParentDirectory(directory)
+            Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\yoda_{0:yyyy-MM-dd}.log", DateTime.Now)
+            Log.CreateParentDirectory(logFilePath)
             Dim sb As New System.Text.StringBuilder()
             sb.AppendFormat("{0:yyyy-MM-dd HH:mm:ss}", DateTime.Now)
             sb.Append(Environment.NewLine)
@@ -301,7 +301,7 @@ Public Class Log
             sb.Append(Environment.NewLine)
 
             ' Opening with True appends to the file and creates it when missing.
-            Using sw As New StreamWriter(directory, True)
+            Using sw As New StreamWriter(logFilePath, True)
                 sw.Write("")
                 sw.Write(sb.ToString())
             End Using

@@ -28,8 +28,8 @@ Public Class TraceLog
                 ' Stored keys are compared with their dashes removed, so licenseKey must arrive
                 ' without dashes. An empty phoneId matches any entry. Otherwise PhoneID must equal
                 ' phoneId or its hex MD5 hash.
-                Dim log1 As Structures.Config.Log = config.Logging.Find(Function(x) Replace(x.LicenseKey, "-", "") = licenseKey And (String.IsNullOrEmpty(phoneId) Or x.PhoneID = phoneId Or x.PhoneID = HelpersObnorelPublic.Crypt.MD5.MD5Hash(phoneId, HelpersObnorelPublic.Crypt.MD5.MD5Format.Hex)))
-                If log1 IsNot Nothing Then
+                Dim logEntry As Structures.Config.Log = config.Logging.Find(Function(x) Replace(x.LicenseKey, "-", "") = licenseKey And (String.IsNullOrEmpty(phoneId) Or x.PhoneID = phoneId Or x.PhoneID = HelpersObnorelPublic.Crypt.MD5.MD5Hash(phoneId, HelpersObnorelPublic.Crypt.MD5.MD5Format.Hex)))
+                If logEntry IsNot Nothing Then
 
                     Dim callstack As New StringBuilder()
                     callstack.AppendLine(Current.Request.Url.ToString())

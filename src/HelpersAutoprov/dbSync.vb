@@ -289,8 +289,8 @@ Namespace HelpersAutoprov
                             If OKRequest.RequestServer <> xlicense.fallbackServerGUID Then ret.Errors.Add(New Structures.Sync.Error(Structures.Sync.ErrorType.Request_server_does_not_match, String.Empty))
                         ElseIf xlicense.serverType = Global.XLicense.Enums.ServerType.Fallback Then
                             ' check primary server guid
-                            Dim OKPrimsyServer As LicPrimaryServer = xlicense.PrimaryServers.Find(Function(x) x.ServerGUID = OKRequest.RequestServer)
-                            If OKPrimsyServer Is Nothing Then
+                            Dim OKPrimaryServer As LicPrimaryServer = xlicense.PrimaryServers.Find(Function(x) x.ServerGUID = OKRequest.RequestServer)
+                            If OKPrimaryServer Is Nothing Then
                                 ret.Errors.Add(New Structures.Sync.Error(Structures.Sync.ErrorType.Request_server_does_not_match, String.Empty))
                             End If
                         End If
@@ -443,8 +443,8 @@ Namespace HelpersAutoprov
                             ret.Errors.Add(New Structures.Sync.Error(Structures.Sync.ErrorType.License_removal_request_not_allowd_on_primary_server, String.Empty))
                         Else
                             ' check primary server guid
-                            Dim OKPrimsyServer As LicPrimaryServer = xlicense.PrimaryServers.Find(Function(x) x.ServerGUID = OKRequest.RequestServer)
-                            If OKPrimsyServer Is Nothing Then
+                            Dim OKPrimaryServer As LicPrimaryServer = xlicense.PrimaryServers.Find(Function(x) x.ServerGUID = OKRequest.RequestServer)
+                            If OKPrimaryServer Is Nothing Then
                                 ret.Errors.Add(New Structures.Sync.Error(Structures.Sync.ErrorType.Request_server_does_not_match, String.Empty))
                             End If
                         End If
