@@ -56,7 +56,6 @@ Public Class Log
 
             Dim logFilePath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(logFilePath, 2097152)
-            Dim length As Integer = 0
             ' The URI goes on its own line, followed by the response with its line breaks removed.
             ' For example, "u" with response "a" CRLF "b" gives "u" CRLF "ab" CRLF.
             Dim poll As String = String.Format("{1}{0}{2}{0}", Environment.NewLine, URI, Replace(respPoll, Environment.NewLine, ""))
