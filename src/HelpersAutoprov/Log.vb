@@ -301,7 +301,6 @@ Public Class Log
 
             ' Opening with True appends to the file and creates it when missing.
             Using sw As New StreamWriter(logFilePath, True)
-                sw.Write("")
                 sw.Write(sb.ToString())
             End Using
 
