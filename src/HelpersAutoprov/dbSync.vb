@@ -91,7 +91,6 @@ Namespace HelpersAutoprov
                         ' und prüfen mit gradeAfter anstatt nur "grade" 
                         timeStamp = serverSync.TimeStamp.AddMinutes(-serverSync.BgTaskTimerInMinutes)
                     End If
-                ElseIf requestType = Enums.Sync.RequestType.SendOneLicenseSyncRequest Then
                 End If
 
                 ' A fallback computes one time stamp for all its primaries, and each successful
@@ -392,8 +391,6 @@ Namespace HelpersAutoprov
                             If syncResponse.Errors.Count > 0 Then
                                 ' the tartet servers has some internal errors 
                                 ret.Errors = syncResponse.Errors
-                            Else
-
                             End If
                         End If
                     Else
