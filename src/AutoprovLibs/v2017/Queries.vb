@@ -222,9 +222,8 @@ Namespace AutoprovLibs.v2017
             Dim cmdResult As Boolean = False
             Dim tblPollRequests As String = HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests)
 
-            Dim dbPollDate As String = ""
             ' Built once, so the insert and the fallback update store the same timestamp.
-            dbPollDate = String.Format("'{0}'", Common.MySqlDate(Now, True))
+            Dim dbPollDate As String = String.Format("'{0}'", Common.MySqlDate(Now, True))
 
             Try
                 Dim sqlText As StringBuilder
